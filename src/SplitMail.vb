@@ -530,7 +530,7 @@ Module SplitMail
         Console.WriteLine()
 
         Console.WriteLine("  [[INPUTFILE]=filename]  File whose mail records are to be split.")
-        Console.WriteLine("                          The parameter name INPUTDIR need only be used if a")
+        Console.WriteLine("                          The parameter name INPUTFILE need only be used if a")
         Console.WriteLine("                          command file is used.")
         Console.WriteLine("  [[MAILDIR]=dirname]     Destination for mail files and Sitelist file.  If not")
         Console.WriteLine("                          specified, the current directory is used.")
