@@ -1,10 +1,15 @@
 ' Runs SplitMail.exe under Mono as a user does, in a fresh folder, on input files each test writes.
 Public Class SplitMailTests
+    Implements IDisposable
     Private Const TROVATO_INPUT As String = "00042AAA" & vbLf & "00042AAB" & vbLf & "00007BBB" & vbLf & "X0042BAD" & vbLf & "   00007CCC" & vbLf
     Private ReadOnly m_sDir As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
 
     Public Sub New()
         Directory.CreateDirectory(Path.Combine(m_sDir, "out"))
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(m_sDir, True)
     End Sub
 
     Private Function Run(ByVal sArgs As String, ByRef sOutput As String) As Integer
