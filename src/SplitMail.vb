@@ -287,7 +287,6 @@ Module SplitMail
                         fOutfile.WriteLine(sTempRec)
                         ctr += 1
                     Loop
-                    FileClose(nAppendFN)
                 End If
 
                 fOutfile.Flush()
@@ -296,6 +295,7 @@ Module SplitMail
                 Console.WriteLine("Wrote {0} records to {1}", ctr, m_sMailDir & "Mail" & sCurrentStore)
                 If m_sSiteList = "TRUE" Then fTextSiteListFile.WriteLine(sCurrentStore)
             End If
+            If m_sAppendFile > "" Then FileClose(nAppendFN)
 
             fInfile.Close()
             If m_sSiteList = "TRUE" Then
@@ -457,13 +457,13 @@ Module SplitMail
                         lAppendOffset += 256
                         lOutOffset += 256
                     Loop
-                    FileClose(nAppendFN)
                 End If
                 FileClose(nOutputFN)
 
                 Console.WriteLine("Wrote {0} records to {1}", lCtr, m_sMailDir & "Mail" & sCurrentStoreString)
                 If m_sSiteList = "TRUE" Then fOutfile.WriteLine(sCurrentStoreString)
             End If
+            If m_sAppendFile > "" Then FileClose(nAppendFN)
 
             FileClose(nInputFN)
             If m_sSiteList = "TRUE" Then
