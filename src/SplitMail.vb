@@ -338,16 +338,16 @@ Module SplitMail
 
 #Region " Split Mail (ARS)"
     Public Sub SplitMailA()
-        ' Upper bound 255 gives 256 bytes, one mail record. bDummy holds the 10-byte header.
-        Dim bGarbage(255) As Byte
-        Dim bCurrentGarbage(255) As Byte
-        Dim bDummy(9) As Byte
+        ' Upper bound 255 gives 256 bytes, one mail record. bHeader holds the 10-byte header.
+        Dim bMailRecord(255) As Byte
+        Dim bAppendRecord(255) As Byte
+        Dim bHeader(9) As Byte
         Dim sCurrentStoreString As String = ""
         Dim sStoreString As String
         Dim lFSize As Integer
         Dim lAppendFileSize As Integer
-        Dim ctr As Integer
-        Dim fOutfile As IO.StreamWriter
+        Dim lInOffset As Integer
+        Dim fSiteListFile As IO.StreamWriter
 
         Dim lLastStoreOffset As Integer
         Dim lLastAppendOffset As Integer
@@ -381,7 +381,7 @@ Module SplitMail
             lLastStoreOffset = lFSize - 266
             FileOpen(nInputFN, m_sInputFile, OpenMode.Binary, OpenAccess.Read, OpenShare.LockRead)
             Debug.WriteLine("FileOpen" & m_sInputFile)
-            If m_sSiteList = "TRUE" Then fOutfile = New StreamWriter(m_sMailDir & "SiteList.txt", True)
+            If m_sSiteList = "TRUE" Then fSiteListFile = New StreamWriter(m_sMailDir & "SiteList.txt", True)
             If m_sAppendFile > "" Then
                 ' An empty append file gives -256 here, so no append records are copied.
                 lLastAppendOffset = lAppendFileSize - 256
@@ -391,14 +391,14 @@ Module SplitMail
 
             ' An empty input gives a last offset of -266, so the loop never runs and no Mail file
             ' is written.
-            Do While ctr <= lLastStoreOffset
-                FileGet(nInputFN, bDummy, ctr + 1)
+            Do While lInOffset <= lLastStoreOffset
+                FileGet(nInputFN, bHeader, lInOffset + 1)
                 ' The store number is built from header bytes 4 to 7 with a "0" in front to make
                 ' five characters. Records that do not give a 5-digit number are skipped.
-                sStoreString = "0" & Convert.EBDtoASC(Chr(bDummy(4))) & Convert.EBDtoASC(Chr(bDummy(5))) & Convert.EBDtoASC(Chr(bDummy(6))) & Convert.EBDtoASC(Chr(bDummy(7)))
+                sStoreString = "0" & Convert.EBDtoASC(Chr(bHeader(4))) & Convert.EBDtoASC(Chr(bHeader(5))) & Convert.EBDtoASC(Chr(bHeader(6))) & Convert.EBDtoASC(Chr(bHeader(7)))
                 ' Apart from the store filter, a record is kept only when header bytes 8 and 9
                 ' give a value below &HFFFF.
-                If Is5DigitNumber(sStoreString) And Convert.EBDtoInt(bDummy(8), bDummy(9)) < &HFFFF And (m_sStore = "" Or m_sStore = sStoreString) Then
+                If Is5DigitNumber(sStoreString) And Convert.EBDtoInt(bHeader(8), bHeader(9)) < &HFFFF And (m_sStore = "" Or m_sStore = sStoreString) Then
                     'Store changed  ?
                     If sStoreString <> sCurrentStoreString Then
                         'New store ,not first store 
@@ -409,8 +409,8 @@ Module SplitMail
                                 ' same set. If a store's records are not contiguous in the input,
                                 ' its file is reopened and gets the append records once per run.
                                 Do While lAppendOffset <= lLastAppendOffset
-                                    FileGet(nAppendFN, bCurrentGarbage, lAppendOffset + 1)
-                                    FilePut(nOutputFN, bCurrentGarbage, lOutOffset + 1)
+                                    FileGet(nAppendFN, bAppendRecord, lAppendOffset + 1)
+                                    FilePut(nOutputFN, bAppendRecord, lOutOffset + 1)
                                     lCtr += 1
                                     lAppendOffset += 256
                                     lOutOffset += 256
@@ -420,7 +420,7 @@ Module SplitMail
                             FileClose(nOutputFN)
 
                             Console.WriteLine("Wrote {0} records to {1}", lCtr, m_sMailDir & "Mail" & sCurrentStoreString)
-                            If m_sSiteList = "TRUE" Then fOutfile.WriteLine(sCurrentStoreString)
+                            If m_sSiteList = "TRUE" Then fSiteListFile.WriteLine(sCurrentStoreString)
                         End If
 
                         'processing a new store.Initiate variables and open output file
@@ -433,26 +433,26 @@ Module SplitMail
 
                     End If
 
-                    ' Positions are 1-based, so ctr + 11 skips the 10-byte header. For the second
-                    ' record ctr is 266, so the header is at positions 267 to 276 and the payload
-                    ' at 277 to 532.
-                    FileGet(nInputFN, bGarbage, ctr + 11)
-                    FilePut(nOutputFN, bGarbage, lOutOffset + 1)
+                    ' Positions are 1-based, so lInOffset + 11 skips the 10-byte header. For the
+                    ' second record lInOffset is 266, so the header is at positions 267 to 276 and
+                    ' the payload at 277 to 532.
+                    FileGet(nInputFN, bMailRecord, lInOffset + 11)
+                    FilePut(nOutputFN, bMailRecord, lOutOffset + 1)
                     lCtr += 1
                     sCurrentStoreString = sStoreString
                     lOutOffset += 256
                 End If
 
                 Debug.WriteLine(sStoreString)
-                ctr += 266
+                lInOffset += 266
 
             Loop
 
             If sCurrentStoreString > "" Then
                 If m_sAppendFile > "" Then
                     Do While lAppendOffset <= lLastAppendOffset
-                        FileGet(nAppendFN, bCurrentGarbage, lAppendOffset + 1)
-                        FilePut(nOutputFN, bCurrentGarbage, lOutOffset + 1)
+                        FileGet(nAppendFN, bAppendRecord, lAppendOffset + 1)
+                        FilePut(nOutputFN, bAppendRecord, lOutOffset + 1)
                         lCtr += 1
                         lAppendOffset += 256
                         lOutOffset += 256
@@ -461,14 +461,14 @@ Module SplitMail
                 FileClose(nOutputFN)
 
                 Console.WriteLine("Wrote {0} records to {1}", lCtr, m_sMailDir & "Mail" & sCurrentStoreString)
-                If m_sSiteList = "TRUE" Then fOutfile.WriteLine(sCurrentStoreString)
+                If m_sSiteList = "TRUE" Then fSiteListFile.WriteLine(sCurrentStoreString)
             End If
             If m_sAppendFile > "" Then FileClose(nAppendFN)
 
             FileClose(nInputFN)
             If m_sSiteList = "TRUE" Then
-                fOutfile.Flush()
-                fOutfile.Close()
+                fSiteListFile.Flush()
+                fSiteListFile.Close()
             End If
 
         Catch ex As Exception
@@ -491,7 +491,7 @@ Module SplitMail
             End Try
 
             Try
-                fOutfile.Close()
+                fSiteListFile.Close()
 
             Catch ex2 As Exception
             End Try
