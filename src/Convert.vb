@@ -11,6 +11,6 @@ Module Convert
     ''' Two header bytes as one unsigned 16-bit number, the first byte high.
     ''' </summary>
     Public Function EBDtoInt(ByVal b1 As Byte, ByVal b2 As Byte) As Integer
-        Return CInt(b1) * 256 + b2
+        Return b1 * 256 + b2
     End Function
 End Module

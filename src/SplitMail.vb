@@ -1,6 +1,6 @@
 #Region " Components used by other procs "
 
-Imports System.io
+Imports System.IO
 
 #End Region
 
@@ -130,8 +130,8 @@ Module SplitMail
 
     Public Sub ValidateParameters()
         Dim sTemp As String
-        Dim fiTemp As fileinfo
-        Dim diTemp As directoryinfo
+        Dim fiTemp As FileInfo
+        Dim diTemp As DirectoryInfo
 
         ' Surrounding quotes are removed before trimming, so a quoted path with spaces is
         ' accepted.
@@ -139,7 +139,7 @@ Module SplitMail
         If m_sInputFile.EndsWith("""") Then m_sInputFile = m_sInputFile.Remove(Len(m_sInputFile) - 1, 1)
         m_sInputFile = Trim(m_sInputFile)
         If m_sInputFile = "" Then Throw New Exception("Input file required")
-        fiTemp = New fileinfo(m_sInputFile)
+        fiTemp = New FileInfo(m_sInputFile)
         If Not fiTemp.Exists Then Throw New Exception("Input file not found " & m_sInputFile)
 
         If m_sMailDir.StartsWith("""") Then m_sMailDir = m_sMailDir.Remove(0, 1)
@@ -149,7 +149,7 @@ Module SplitMail
         ' trailing backslash because output names are built by joining it directly with "Mail" and
         ' the store.
         If m_sMailDir = "" Then m_sMailDir = ".\"
-        diTemp = New directoryinfo(m_sMailDir)
+        diTemp = New DirectoryInfo(m_sMailDir)
         If diTemp.Exists Then
             m_sMailDir = diTemp.FullName
             If Not m_sMailDir.EndsWith("\") Then m_sMailDir = m_sMailDir & "\"
@@ -206,7 +206,7 @@ Module SplitMail
             If m_sAppendFile.StartsWith("""") Then m_sAppendFile = m_sAppendFile.Remove(0, 1)
             If m_sAppendFile.EndsWith("""") Then m_sAppendFile = m_sAppendFile.Remove(Len(m_sAppendFile) - 1, 1)
             m_sAppendFile = Trim(m_sAppendFile)
-            fiTemp = New fileinfo(m_sAppendFile)
+            fiTemp = New FileInfo(m_sAppendFile)
             If Not fiTemp.Exists Then Throw New Exception("Append file not found " & m_sAppendFile)
         End If
 
